@@ -204,6 +204,7 @@ Public Class cVoorraad
 		End If
 		If dbBrivatorDatabase.ExecuteQuery(strSQL) Then
 			While dbBrivatorDatabase.rsRecordset.EOF = False
+				tmpSucces = False
 				strArtNr = IIf(IsDBNull(dbBrivatorDatabase.rsRecordset.Fields.Item(0)), "", ConvPervArtNr(dbBrivatorDatabase.rsRecordset.Fields.Item(0).Value))
 				If strArtNr <> "" Then
 					lbCount.Text = Str(Val(lbCount.Text) + 1)
@@ -280,7 +281,7 @@ Public Class cVoorraad
 		Dim tmpSucces As Boolean
 		
 		tmpSucces = dbTempDatabase.ExecuteQuery("Delete from voorraad where voorraad = scanaantal")
-		
+		VerwijderGelijken = tmpSucces
 	End Function
 	
 	Public Function CorrectProduct(ByVal sOrderNumber As String, ByVal sProductNumber As String, ByVal iVerschil As Long, ByVal iLineNumber As Long, ByVal sBoekjaar As Short, ByVal sPeriode As Short) As Long
