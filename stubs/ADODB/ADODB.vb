@@ -56,7 +56,7 @@ Namespace ADODB
                 ' NoCreat=1: a missing file is refused, as Jet refuses it.
                 sOdbc = "Driver=SQLite3;Database=" & Part(ConnectionString, "Data Source") & ";NoCreat=1"
             Else
-                sOdbc = String.Join(";", Array.FindAll(ConnectionString.Split(";"c), Function(s) Not s.Trim().StartsWith("Provider=", StringComparison.OrdinalIgnoreCase)))
+                sOdbc = String.Join(";", Array.FindAll(ConnectionString.Split(";"c), Function(s) Part(s, "Provider") Is Nothing))
             End If
             Dim ocn As New OdbcConnection(sOdbc)
             ocn.Open()
