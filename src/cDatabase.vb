@@ -24,7 +24,8 @@ Public Class cDatabase
         cmCommand.CommandType = CommandTypeEnum.adCmdText
         cmCommand.CommandText = sQuery
         Try
-            ' Each call replaces rsRecordset with the result of this statement.
+            ' Each call closes rsRecordset and replaces it with the result of this statement.
+            CloseRecordSet()
             rsRecordset = cmCommand.Execute(, , -1)
             Return True
         Catch ex As Exception
@@ -41,6 +42,8 @@ Public Class cDatabase
         'Leggen van een database verbinding (ADODB).
         If cnConnection.State <> 1 Then
             If sConnectionstring <> "" Then
+                ' Not the read-only mode that OpenReadOnly may have left.
+                cnConnection.Mode = ConnectModeEnum.adModeUnknown
                 cnConnection.ConnectionString = sConnectionstring
                 Try
                     cnConnection.Open()
@@ -111,6 +114,9 @@ Public Class cDatabase
         Finally
             Try
                 cmCommand.Cancel()
+            Catch
+            End Try
+            Try
                 cnConnection.Close()
             Catch
             End Try

@@ -204,7 +204,11 @@ Public Class cOdbcDatabase
                 CloseTransaction = True
                 bUseTransaction = False
             Catch
-                otaTransaction.Rollback()
+                ' On a broken connection the rollback fails too.
+                Try
+                    otaTransaction.Rollback()
+                Catch
+                End Try
                 CloseTransaction = False
                 bUseTransaction = False
             End Try

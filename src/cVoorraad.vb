@@ -39,7 +39,8 @@ Public Class cVoorraad
 					tmpSucces = dbTempDatabase.ExecuteQuery("update Voorraad set Voorraad=" & Str(intVoorraad) & ",Naam1='" & SqlTekst(strArtNaam1) & "',Naam2='" & SqlTekst(strArtNaam2) & "', TechnVoorraad=" & Str(intTechnVoorraad) & ", ConsigVoorraad=" & Str(intConsigVoorraad) & ", BeginVoorraad=" & Str(intBeginVoorraad) & ", GeresVoorraad=" & Str(intGeresVoorraad) & " where Artikelnr ='" & SqlTekst(strArtNr) & "'")
 				Else
 					If (intVoorraad <> 0) And (OnlyAddKnownArt = False) Then
-						If dbTempDatabase.ExecuteQuery("insert into Voorraad (Artikelnr, ScanAantal, Voorraad, TechnVoorraad, ConsigVoorraad, BeginVoorraad, GeresVoorraad, Naam1, Naam2) values('" & SqlTekst(strArtNr) & "', 0, " & Str(intVoorraad) & "," & Str(intTechnVoorraad) & "," & Str(intConsigVoorraad) & "," & Str(intBeginVoorraad) & "," & Str(intGeresVoorraad) & ",'" & SqlTekst(strArtNaam1) & "','" & SqlTekst(strArtNaam2) & "')") = False Then
+						tmpSucces = dbTempDatabase.ExecuteQuery("insert into Voorraad (Artikelnr, ScanAantal, Voorraad, TechnVoorraad, ConsigVoorraad, BeginVoorraad, GeresVoorraad, Naam1, Naam2) values('" & SqlTekst(strArtNr) & "', 0, " & Str(intVoorraad) & "," & Str(intTechnVoorraad) & "," & Str(intConsigVoorraad) & "," & Str(intBeginVoorraad) & "," & Str(intGeresVoorraad) & ",'" & SqlTekst(strArtNaam1) & "','" & SqlTekst(strArtNaam2) & "')")
+						If tmpSucces = False Then
 							tmpSucces = dbTempDatabase.ExecuteQuery("update Voorraad set Voorraad=" & Str(intVoorraad) & ",Naam1='" & SqlTekst(strArtNaam1) & "',Naam2='" & SqlTekst(strArtNaam2) & "', TechnVoorraad=" & Str(intTechnVoorraad) & ", ConsigVoorraad=" & Str(intConsigVoorraad) & ", BeginVoorraad=" & Str(intBeginVoorraad) & ", GeresVoorraad=" & Str(intGeresVoorraad) & " where Artikelnr ='" & SqlTekst(strArtNr) & "'")
 						End If
 					End If

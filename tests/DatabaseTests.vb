@@ -22,8 +22,11 @@ Public Class DatabaseTests
         Assert.True(db.OpenReadOnly())
         Assert.True(db.ExecuteQuery("select count(*) from Voorraad"))
         Assert.False(db.ExecuteQuery("insert into Voorraad (Artikelnr) values ('A1')"))
+        ' Closed and opened again as usual, it writes.
+        db.CloseConnection()
+        Assert.True(db.ExecuteQuery("insert into Voorraad (Artikelnr) values ('B1')"))
         db.Dispose()
-        Assert.Empty(TempRijen("select * from Voorraad"))
+        Assert.Equal({"B1"}, TempRijen("select Artikelnr from Voorraad"))
     End Sub
 
     <Fact>

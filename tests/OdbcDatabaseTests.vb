@@ -40,6 +40,13 @@ Public Class OdbcDatabaseTests
         Assert.True(db.ExecuteQuery("insert into Artikel (ArtCodeVerk) values ('C1')"))
         Assert.True(db.GetDataReader("select ArtCodeVerk from Artikel"))
         Assert.Equal({"A1", "C1"}, BrivatorRijen("select ArtCodeVerk from Artikel order by ArtCodeVerk"))
+
+        ' A commit on a broken connection fails as False.
+        Assert.True(db.StartTransaction())
+        db.GetDataReader("select pg_backend_pid()")
+        db.odrDataReader.Read()
+        BrivatorRijen("select pg_terminate_backend(" & db.odrDataReader(0) & ")")
+        Assert.False(db.CloseTransaction(True))
     End Sub
 
     <Fact>

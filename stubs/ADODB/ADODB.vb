@@ -10,6 +10,7 @@ Namespace ADODB
     End Enum
 
     Public Enum ConnectModeEnum
+        adModeUnknown = 0
         adModeRead = 1
     End Enum
 
