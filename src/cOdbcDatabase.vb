@@ -69,7 +69,7 @@ Public Class cOdbcDatabase
         Return bSuccess
     End Function
     Public Function GetDataReader(ByVal sQuery As String) As Boolean
-        Dim bFalse As Boolean
+        Dim bFoutAanwezig As Boolean
         Dim bSuccess As Boolean
         If bDataReaderActive Then
             Try
@@ -85,21 +85,21 @@ Public Class cOdbcDatabase
         End If
         Select Case ocnConnection.State
             Case Data.ConnectionState.Broken
-                bFalse = True
+                bFoutAanwezig = True
             Case Data.ConnectionState.Closed
-                bFalse = Not (OpenConnection)
+                bFoutAanwezig = Not (OpenConnection)
             Case Data.ConnectionState.Connecting, Data.ConnectionState.Executing, Data.ConnectionState.Fetching
                 Dim l As Long = 0
                 Do While ocnConnection.State = Data.ConnectionState.Connecting And (l / 2 < iTimeOut)
                     Sleep(500)
                     Inc(l, 1)
                 Loop
-                bFalse = (ocnConnection.State <> Data.ConnectionState.Open)
+                bFoutAanwezig = (ocnConnection.State <> Data.ConnectionState.Open)
         End Select
-        If ocnConnection.State <> Data.ConnectionState.Open Then bFalse = True
+        If ocnConnection.State <> Data.ConnectionState.Open Then bFoutAanwezig = True
         ' Inside a transaction the command keeps the binding made by StartTransaction.
         If Not bUseTransaction Then ocmCommand.Connection = ocnConnection
-        If Not bFalse Then
+        If Not bFoutAanwezig Then
             ocmCommand.CommandText = sQuery
             Try
                 odrDataReader = ocmCommand.ExecuteReader
@@ -160,23 +160,23 @@ Public Class cOdbcDatabase
                     End If
                 End Try
             End If
-            Dim bFalse As Boolean
+            Dim bFoutAanwezig As Boolean
             Select Case ocnConnection.State
                 Case Data.ConnectionState.Broken
-                    bFalse = True
+                    bFoutAanwezig = True
                 Case Data.ConnectionState.Closed
-                    bFalse = Not (OpenConnection)
+                    bFoutAanwezig = Not (OpenConnection)
                 Case Data.ConnectionState.Connecting, Data.ConnectionState.Executing, Data.ConnectionState.Fetching
                     Dim l As Long = 0
                     Do While ocnConnection.State = Data.ConnectionState.Connecting And (l / 2 < iTimeOut)
                         Sleep(500)
                         Inc(l, 1)
                     Loop
-                    bFalse = (ocnConnection.State <> Data.ConnectionState.Open)
+                    bFoutAanwezig = (ocnConnection.State <> Data.ConnectionState.Open)
             End Select
-            If ocnConnection.State <> Data.ConnectionState.Open Then bFalse = True
+            If ocnConnection.State <> Data.ConnectionState.Open Then bFoutAanwezig = True
 
-            If Not bFalse Then
+            If Not bFoutAanwezig Then
                 ' From here ExecuteQuery and GetDataReader run inside this serializable
                 ' transaction until CloseTransaction.
                 otaTransaction = ocnConnection.BeginTransaction(IsolationLevel.Serializable)
