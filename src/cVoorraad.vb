@@ -62,14 +62,14 @@ Public Class cVoorraad
 	' Lees een Lev_Inv.dat file in en sla deze op in de database
 	Public Function LeesDataFile(ByVal sDataFile As String, ByRef lbLineCount As Label, ByRef lbAdjusted As Label, ByRef lbEmpty As Label, ByRef lbError As Label, ByVal iIsbnVer As Integer) As Long
 		Dim iAantal As Integer
-		Dim lRegelNr, lVerwerkt, lGewijzigd, lNietGevonden As Long
+		Dim lRegelNr, lLeeg, lGewijzigd, lFouten As Long
 		Dim sTekstRegel As String
 		Dim sAdjustedRow As String
 		
 		lRegelNr = 0
-		lVerwerkt = 0
+		lLeeg = 0
 		lGewijzigd = 0
-		lNietGevonden = 0
+		lFouten = 0
 		Try
 			Dim objReader As New System.IO.StreamReader(sDataFile)
 			Do While objReader.Peek() >= 0
@@ -100,13 +100,13 @@ Public Class cVoorraad
 						lbAdjusted.Text = "Aangepast:" & Str(lGewijzigd)
 						System.Windows.Forms.Application.DoEvents()
 					Else
-						Inc(lNietGevonden, 1)
-						lbError.Text = "Fouten:" & Str(lNietGevonden)
+						Inc(lFouten, 1)
+						lbError.Text = "Fouten:" & Str(lFouten)
 						System.Windows.Forms.Application.DoEvents()
 					End If
 				Else
-					Inc(lVerwerkt, 1)
-					lbEmpty.Text = "Leeg:" & Str(lVerwerkt)
+					Inc(lLeeg, 1)
+					lbEmpty.Text = "Leeg:" & Str(lLeeg)
 					System.Windows.Forms.Application.DoEvents()
 				End If
 			Loop 
