@@ -144,9 +144,9 @@ Public Class cVoorraad
 		Dim strArtNaam1, strArtNaam2, strSQLExtend, strSQL As String
 		Dim iBeg, iTech, iCons, iGrsv, iTot As Long
 		Dim i As Integer
-		Dim strGevondenNr() As String
+		Dim strNietGevondenNr() As String
 		Dim lRCount As Integer
-		Dim strArtNr2 As String
+		Dim strArtNr As String
 		
 		If bConsignatie = True Then
 			strSQLExtend = "ArtikelOmzet.ArtOmzBeginVrd + ArtikelOmzet.ArtOmzTechnVrd"
@@ -155,18 +155,18 @@ Public Class cVoorraad
 		End If
 		strSQL = "select artikelnr from voorraad where gevonden = 0"
 		If dbTempDatabase.ExecuteQuery(strSQL) Then
-			' Haal alle gevonden artikelnummers op uit TempDB
+			' Haal alle niet gevonden artikelnummers op uit TempDB
 			While dbTempDatabase.rsRecordset.EOF = False
 				lRCount = lRCount + 1
-				ReDim Preserve strGevondenNr(lRCount)
-				strGevondenNr(lRCount - 1) = VB.Trim(dbTempDatabase.rsRecordset.Fields.Item(0).Value.ToString)
+				ReDim Preserve strNietGevondenNr(lRCount)
+				strNietGevondenNr(lRCount - 1) = VB.Trim(dbTempDatabase.rsRecordset.Fields.Item(0).Value.ToString)
 				dbTempDatabase.rsRecordset.MoveNext()
 			End While
 			dbTempDatabase.CloseRecordSet()
 		End If
 		For i = 0 To lRCount - 1
-			strArtNr2 = strGevondenNr(i)
-			strSQL = "select Artikel.ArtCodeVerk, Artikel.ArtNaam1, Artikel.ArtNaam2, ArtikelOmzet.ArtOmzBeginVrd, ArtikelOmzet.ArtOmzTechnVrd, ArtikelOmzet.ArtOmzConsigVrd, ArtikelOmzet.ArtOmzGrsvVrd, (" & strSQLExtend & ") as TotaalVoorraad from Artikel, ArtikelOmzet where Artikel.ArtCodeVerk = ArtikelOmzet.ArtCodeVerk AND Artikel.ArtCodeVerk='" & SqlTekst(strArtNr2) & "'"
+			strArtNr = strNietGevondenNr(i)
+			strSQL = "select Artikel.ArtCodeVerk, Artikel.ArtNaam1, Artikel.ArtNaam2, ArtikelOmzet.ArtOmzBeginVrd, ArtikelOmzet.ArtOmzTechnVrd, ArtikelOmzet.ArtOmzConsigVrd, ArtikelOmzet.ArtOmzGrsvVrd, (" & strSQLExtend & ") as TotaalVoorraad from Artikel, ArtikelOmzet where Artikel.ArtCodeVerk = ArtikelOmzet.ArtCodeVerk AND Artikel.ArtCodeVerk='" & SqlTekst(strArtNr) & "'"
 			If dbBrivatorDatabase.ExecuteQuery(strSQL) Then
 				If dbBrivatorDatabase.rsRecordset.EOF = False Then
 					strArtNaam1 = IIf(IsDBNull(dbBrivatorDatabase.rsRecordset.Fields.Item(1)), "", ConvPervArtNr(dbBrivatorDatabase.rsRecordset.Fields.Item(1).Value))
@@ -177,7 +177,7 @@ Public Class cVoorraad
 					iGrsv = IIf(IsDBNull(dbBrivatorDatabase.rsRecordset.Fields.Item(6)), 0, Val(CStr(dbBrivatorDatabase.rsRecordset.Fields.Item(6).Value)))
 					iTot = IIf(IsDBNull(dbBrivatorDatabase.rsRecordset.Fields.Item(7)), 0, Val(CStr(dbBrivatorDatabase.rsRecordset.Fields.Item(7).Value)))
 					
-					If dbTempDatabase.ExecuteQuery("update Voorraad set Voorraad=" & Str(iTot) & ",Naam1='" & SqlTekst(strArtNaam1) & "',Naam2='" & SqlTekst(strArtNaam2) & "', TechnVoorraad=" & Str(iTech) & ", ConsigVoorraad=" & Str(iCons) & ", BeginVoorraad=" & Str(iBeg) & ", GeresVoorraad=" & Str(iGrsv) & " where Artikelnr ='" & SqlTekst(strArtNr2) & "'") Then
+					If dbTempDatabase.ExecuteQuery("update Voorraad set Voorraad=" & Str(iTot) & ",Naam1='" & SqlTekst(strArtNaam1) & "',Naam2='" & SqlTekst(strArtNaam2) & "', TechnVoorraad=" & Str(iTech) & ", ConsigVoorraad=" & Str(iCons) & ", BeginVoorraad=" & Str(iBeg) & ", GeresVoorraad=" & Str(iGrsv) & " where Artikelnr ='" & SqlTekst(strArtNr) & "'") Then
 					Else
 						MsgBox("Niet bijgewerkt!")
 					End If
