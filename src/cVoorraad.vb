@@ -294,14 +294,13 @@ Public Class cVoorraad
 		Dim iBTWTarief, iBTWmode, iGroepsCode, iTariefcode As Short
 		Dim iPositie, iVerkoopsoort, iLaagwaarde As Short
 		Dim iOrden, iBestel, iLevorden As Single
-		Dim sArtNaam2, sKredNaam, sKredNr, sArtNr, sMemo, sLaatFact As String
+		Dim sArtNaam, sKredNaam, sKredNr, sArtNr, sMemo, sLaatFact As String
 		
 		sSQL = "select ArtPrijs4, ArtCodeVerk, ArtCodeInk, ArtNaam1, ArtNaam2, ArtLevCode1, ArtBtwMode, ArtBtw, ArtGroepsCode, ArtCatalogus, ArtBoekSoort, ArtEenheid from artikel where artCodeVerk = '" & SqlTekst(Trim(sProductNumber)) & "'"
 		
 		dbPervasiveDB.sConnectionstring = dbBrivatorDatabase.sConnectionstring
 		bSucces = dbPervasiveDB.ExecuteQuery(sSQL)
 		If dbPervasiveDB.rsRecordset.EOF = False Then
-			sOrderNumber = sOrderNumber
 			sMemo = "VOORRAAD"
 			iPositie = 4 ' Voorraad
 			iOrden = CSng(dbPervasiveDB.rsRecordset.Fields.Item(0).Value) * iVerschil
@@ -310,7 +309,7 @@ Public Class cVoorraad
 			iVerkoopsoort = 99 'Void Verkoop Order
 			sArtNr = dbPervasiveDB.rsRecordset.Fields.Item(1).Value
 			sKredNr = dbPervasiveDB.rsRecordset.Fields.Item(2).Value
-			sArtNaam2 = Left(Trim(Trim(dbPervasiveDB.rsRecordset.Fields.Item(3).Value) & " " & Trim(dbPervasiveDB.rsRecordset.Fields.Item(4).Value)), 60)
+			sArtNaam = Left(Trim(Trim(dbPervasiveDB.rsRecordset.Fields.Item(3).Value) & " " & Trim(dbPervasiveDB.rsRecordset.Fields.Item(4).Value)), 60)
 			sKredNaam = dbPervasiveDB.rsRecordset.Fields.Item(5).Value
 			iBTWmode = dbPervasiveDB.rsRecordset.Fields.Item(6).Value
 			iBTWTarief = dbPervasiveDB.rsRecordset.Fields.Item(7).Value
@@ -330,7 +329,7 @@ Public Class cVoorraad
 					fKdBrBTWHoog = fKdBrBTWHoog + ((iOrden / 1.19) * 0.19)
 			End Select
 			fKdBrFactTot = fKdBrFactTot + iOrden
-			CorrectProduct = OrderClass.insertInkoopOrderRegel(sOrderNumber, sMemo, iLineNumber, sBoekjaar, sPeriode, iPositie, iOrden, iBestel, iLevorden, iVerkoopsoort, sArtNr, sKredNr, sArtNaam2, sKredNaam, sLaatFact, iBTWmode, iBTWTarief, iLaagwaarde, iGroepsCode, iTariefcode)
+			CorrectProduct = OrderClass.insertInkoopOrderRegel(sOrderNumber, sMemo, iLineNumber, sBoekjaar, sPeriode, iPositie, iOrden, iBestel, iLevorden, iVerkoopsoort, sArtNr, sKredNr, sArtNaam, sKredNaam, sLaatFact, iBTWmode, iBTWTarief, iLaagwaarde, iGroepsCode, iTariefcode)
 		Else
 			CorrectProduct = 0
 		End If
